@@ -81,8 +81,16 @@ Public NotInheritable Class NativeMethods
     End Function
 
     Public Shared Sub ShowTaskbar()
+        Try
+            ShowWindow(FindWindow("Shell_TrayWnd", Nothing), SW_SHOW)
+        Catch ex As Exception
+        End Try
     End Sub
     Public Shared Sub HideTaskbar()
+        Try
+            ShowWindow(FindWindow("Shell_TrayWnd", Nothing), SW_HIDE)
+        Catch ex As Exception
+        End Try
     End Sub
     Public Shared Sub HideStartButton()
         SetStartButtonVisible(False)
@@ -166,12 +174,22 @@ Public NotInheritable Class NativeMethods
     End Enum
 
     Public Shared Function WakeUpScreen() As Integer
+        Try
+            Return SetThreadExecutionState(ES_DISPLAY_REQUIRED)
+        Catch ex As Exception
+            Return 0
+        End Try
     End Function
     <DllImport("kernel32.dll")> _
 Private Shared Function SetThreadExecutionState(ByVal esFlags As Integer) As Integer
     End Function
     ' turn off display
     Public Shared Function TurnoffScreen() As Integer
+        Try
+            Return SetThreadExecutionState(ES_CONTINUOUS)
+        Catch ex As Exception
+            Return 0
+        End Try
     End Function
     Public Enum PowerRequirement As Integer
         POWER_NAME = 1
@@ -270,6 +288,10 @@ Private Shared Function SetThreadExecutionState(ByVal esFlags As Integer) As Int
 
     ' Time
     Public Shared Sub ResetIdleTime()
+        Try
+            SetThreadExecutionState(ES_SYSTEM_REQUIRED Or ES_DISPLAY_REQUIRED)
+        Catch ex As Exception
+        End Try
     End Sub
 
     ''' <summary>

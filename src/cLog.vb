@@ -265,6 +265,10 @@ Public Class cLog
             Catch ex As Exception
             End Try
         End SyncLock
+        ' The copy to another machine goes once the line is written.
+        If LogToIP.Length > 0 Then
+            Call New cLogToIP(szMessage, LogToIP).Start()
+        End If
     End Sub
 
 #End Region

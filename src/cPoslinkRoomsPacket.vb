@@ -95,7 +95,7 @@ Public Class cPoslinkRoomsPacket
 		''' and fields 1 to 8 follow in this order.
 		''' </summary>
 		Public Function PosLinkSendString() As String
-			Return "G" & Chr(ETX) & m_szRoomNo & Chr(ETX) & m_iEcrNo & Chr(ETX) & _
+			Return "H" & Chr(ETX) & m_szRoomNo & Chr(ETX) & m_iEcrNo & Chr(ETX) & _
 				m_iPortNo & Chr(ETX) & m_bRetry & Chr(ETX) & m_szSiteID & Chr(ETX) & _
 				m_szAreaID & Chr(ETX) & m_lClerkID & Chr(ETX) & m_iTimeOutSeconds
 		End Function
