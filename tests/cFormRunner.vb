@@ -41,22 +41,63 @@ Public Class cFormRunner
     End Sub
 
     ''' <summary>
-    ''' Sends one packet and returns the answer up to vbLf.
+    ''' Sends one packet and returns the answer up to vbLf, or Nothing where none comes in time.
     ''' </summary>
-    Public Function Send(ByVal szPacket As String) As String
+    Public Function Send(ByVal szPacket As String, Optional ByVal iTimeoutMs As Integer = 30000) As String
         Using objClient As New TcpClient("127.0.0.1", LISTEN_PORT)
             Dim objStream As NetworkStream = objClient.GetStream()
             Dim arrPacket() As Byte = Encoding.Default.GetBytes(szPacket & vbLf)
             Dim objAnswer As New IO.MemoryStream()
-            objClient.ReceiveTimeout = 30000
+            objClient.ReceiveTimeout = iTimeoutMs
             objStream.Write(arrPacket, 0, arrPacket.Length)
-            Dim iByte As Integer = objStream.ReadByte()
-            While iByte >= 0 AndAlso iByte <> 10
-                objAnswer.WriteByte(CByte(iByte))
-                iByte = objStream.ReadByte()
-            End While
+            Try
+                Dim iByte As Integer = objStream.ReadByte()
+                While iByte >= 0 AndAlso iByte <> 10
+                    objAnswer.WriteByte(CByte(iByte))
+                    iByte = objStream.ReadByte()
+                End While
+            Catch ex As IO.IOException
+                Return Nothing
+            End Try
             Return Encoding.Default.GetString(objAnswer.ToArray())
         End Using
+    End Function
+
+    Public Function GuestEnquiry(ByVal szRoom As String) As cPoslinkRoomsPacket.cGuestEnquiry
+        Dim objEnq As New cPoslinkRoomsPacket.cGuestEnquiry()
+        objEnq.m_szRoomNo = szRoom
+        objEnq.m_iEcrNo = 2
+        objEnq.m_iPortNo = 1
+        objEnq.m_szSiteID = "SITE1"
+        objEnq.m_iTimeOutSeconds = 5
+        Dim objAnswer As New cPoslinkRoomsPacket.cGuestEnquiry()
+        objAnswer.DecodeResponseToPosLink(Send(objEnq.PosLinkSendString()))
+        Return objAnswer
+    End Function
+
+    Public Function RoomCharge(ByVal szRoom As String, ByVal dAmount As Double, ByVal lTransNo As Long) As cPoslinkRoomsPacket.cRoomCharge
+        Dim objCharge As New cPoslinkRoomsPacket.cRoomCharge()
+        objCharge.m_szRoomNo = szRoom
+        objCharge.m_iEcrNo = 2
+        objCharge.m_iPortNo = 1
+        objCharge.m_szSiteID = "SITE1"
+        objCharge.m_iTimeOutSeconds = 5
+        objCharge.m_lTransNo = lTransNo
+        objCharge.m_iGuestNumber = 1
+        objCharge.AddItem(1, 1, CDec(dAmount - 1), "Dinner", "1")
+        objCharge.m_dTaxTotal = 0.5
+        objCharge.m_dCalcServiceCharge = 0.5
+        Dim objAnswer As New cPoslinkRoomsPacket.cRoomCharge()
+        objAnswer.DecodeResponseToPosLink(Send(objCharge.PosLinkSendString()))
+        Return objAnswer
+    End Function
+
+    Public Function HeartBeat() As cPoslinkRoomsPacket.cHeartBeatEnq
+        Dim objBeat As New cPoslinkRoomsPacket.cHeartBeatEnq()
+        objBeat.m_iTimeOutSeconds = 5
+        Dim objAnswer As New cPoslinkRoomsPacket.cHeartBeatEnq()
+        objAnswer.DecodeResponseToPosLink(Send(objBeat.PosLinkSendString()))
+        Return objAnswer
     End Function
 
     Public Function StatusLines() As String()
