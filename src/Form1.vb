@@ -18,7 +18,7 @@ Public Class Form1
     Private m_szAppPath As String
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
-        m_szAppPath = Application.StartupPath & "\"
+        m_szAppPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"
         cLog.LogToIP = My.Settings.LogToIP
         Call cLog.ClearOldLogFiles(m_szAppPath)
         m_bFidelio = String.Equals(My.Settings.InterfaceType, "Fidelio", StringComparison.OrdinalIgnoreCase)
