@@ -69,14 +69,17 @@ Public NotInheritable Class NativeMethods
     End Function
 
     Private Shared Function SetStartButtonVisible(ByVal visible As Boolean) As Boolean
-        Dim FindWindowHnd As IntPtr
-        If Not FindWindowHnd.Equals(IntPtr.Zero) Then
-            If visible Then
-                Return SHFullScreen(FindWindowHnd, FullScreenFlags.ShowStartIcon)
-            Else
-                Return SHFullScreen(FindWindowHnd, FullScreenFlags.HideStartIcon)
+        Try
+            Dim FindWindowHnd As IntPtr = FindWindow("Shell_TrayWnd", Nothing)
+            If Not FindWindowHnd.Equals(IntPtr.Zero) Then
+                If visible Then
+                    Return SHFullScreen(FindWindowHnd, FullScreenFlags.ShowStartIcon)
+                Else
+                    Return SHFullScreen(FindWindowHnd, FullScreenFlags.HideStartIcon)
+                End If
             End If
-        End If
+        Catch ex As Exception
+        End Try
         Return False
     End Function
 
@@ -319,13 +322,23 @@ Private Shared Function SetThreadExecutionState(ByVal esFlags As Integer) As Int
         SPI_GETPLATFORMTYPE = &H101
     End Enum
 
+    <DllImport("user32.dll", CharSet:=CharSet.Unicode)> _
+    Private Shared Function SystemParametersInfo(ByVal uiAction As SystemParametersInfoActions, ByVal uiParam As UInteger, ByVal pvParam As StringBuilder, ByVal fWinIni As UInteger) As Boolean
+    End Function
+
     ''' <summary>
     ''' Get a string to know the platform type
     ''' </summary>
     ''' <returns>type of the platform</returns>
     Public Shared Function GetPlatformType() As String
         Dim sb As New StringBuilder(50)
-        Return sb.ToString()
+        Try
+            If SystemParametersInfo(SystemParametersInfoActions.SPI_GETPLATFORMTYPE, CUInt(sb.Capacity), sb, 0UI) Then
+                Return sb.ToString()
+            End If
+        Catch ex As Exception
+        End Try
+        Return String.Empty
     End Function
 
     ''' <summary>

@@ -59,6 +59,9 @@ Public Class PublicCallsTests
         Assert.Equal(0, NativeMethods.TurnoffScreen())
         NativeMethods.HideTaskbar()
         NativeMethods.ShowTaskbar()
+        NativeMethods.HideStartButton()
+        NativeMethods.ShowStartButton()
+        Assert.Equal(String.Empty, NativeMethods.GetPlatformType())
     End Sub
 
     <Fact>
