@@ -244,6 +244,7 @@ Private Shared Function SetThreadExecutionState(ByVal esFlags As Integer) As Int
             Catch
                 ScreenPowerOff = 30
             End Try
+            hkey.Close()
 
             ' Get shortest timeout in minutes 
             If (BattPowerOff > 0) Then
@@ -399,7 +400,7 @@ Public Structure TOOLINFO
         Public lParam As Integer
     End Structure
 
-    <DllImport("user32.dll", EntryPoint:="CreateWindowExA", CharSet:=CharSet.Unicode)> _
+    <DllImport("user32.dll", EntryPoint:="CreateWindowExA", CharSet:=CharSet.Ansi)> _
     Friend Shared Function CreateWindowEx(ByVal dwExStyle As Integer, ByVal lpClassName As String, ByVal lpWindowName As String, ByVal dwStyle As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hWndParent As Integer, ByVal hMenu As Integer, ByVal hInstance As Integer, ByRef lpParam As Integer) As IntPtr
     End Function
 
@@ -423,7 +424,7 @@ Public Structure TOOLINFO
     End Function
 
     ' TabControl setting/getting the tabs width
-    <DllImport("user32.dll", EntryPoint:="SendMessageA", CharSet:=CharSet.Unicode)> _
+    <DllImport("user32.dll", EntryPoint:="SendMessageA", CharSet:=CharSet.Ansi)> _
     Friend Shared Function SendMessageStr(ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As String) As Integer
     End Function
 
@@ -503,8 +504,8 @@ Public Structure TOOLINFO
     <DllImport("winmm.dll", CharSet:=CharSet.Unicode)> _
 Friend Shared Function mciSendString(ByVal lpstrCommand As String, ByVal lpstrReturnString As StringBuilder, ByVal uReturnLength As Integer, ByVal hwndCallback As IntPtr) As Integer
     End Function
-    <DllImport("kernel32.dll", EntryPoint:="GetShortPathNameA", CharSet:=CharSet.Unicode)> _
-    Friend Shared Function GetShortPathName(ByVal lpszLongPath As String, ByVal lpszShortPath As String, ByVal lBuffer As Long) As Long
+    <DllImport("kernel32.dll", EntryPoint:="GetShortPathNameA", CharSet:=CharSet.Ansi)> _
+    Friend Shared Function GetShortPathName(ByVal lpszLongPath As String, ByVal lpszShortPath As StringBuilder, ByVal lBuffer As Integer) As Integer
     End Function
 
     <DllImport("User32", SetLastError:=True)> _

@@ -77,7 +77,7 @@ Public Class cFidelioCommand
                 ' szBuild already starts with "<", so a space always goes before each
                 ' attribute.
                 If szBuild.Length > 0 Then szBuild &= " "
-                szBuild &= fidcmd.m_szXMLField & "=" & Chr(34) & fidcmd.m_szData & Chr(34)
+                szBuild &= fidcmd.m_szXMLField & "=" & Chr(34) & System.Security.SecurityElement.Escape(fidcmd.m_szData) & Chr(34)
             End If
         Next
 

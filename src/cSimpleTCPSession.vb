@@ -16,6 +16,7 @@ Public Class cSimpleTCPSession
 
         Private m_szData As String
         Public m_arrBytes() As Byte
+        Public m_arrRest() As Byte
         Public m_dValue As Double
 
         Public m_eTransType As eTransType
@@ -184,6 +185,9 @@ Public Class cSimpleTCPSession
                     Dim szData As String = String.Empty
                     If (lTerminatorPosn <> -1) Then
                         m_szData = Encoding.Default.GetString(m_arrBytes, 0, lTerminatorPosn)
+                        ' What follows the terminator is the start of the next packet.
+                        m_arrRest = New Byte(m_arrBytes.Length - lTerminatorPosn - 2) {}
+                        Array.Copy(m_arrBytes, lTerminatorPosn + 1, m_arrRest, 0, m_arrRest.Length)
                     End If
                 End If
             End If
@@ -222,6 +226,7 @@ Public Class cSimpleTCPSession
     Private m_lThreadID As Integer
     Private m_szTerminator As String
     Private m_bLoopUntilDisconnect As Boolean
+    Private m_arrLeftOver() As Byte
 
     Private Const FIELD_SEP As Char = Chr(4)
 
@@ -407,9 +412,14 @@ Public Class cSimpleTCPSession
 
 
         PacketRes.Terminator = Terminator
+        ' Bytes that came after the last packet's terminator begin this packet.
+        If (Not (m_arrLeftOver Is Nothing)) Then
+            PacketRes.AddData(m_arrLeftOver, m_arrLeftOver.Length)
+            PacketRes.m_bConnected = True
+            m_arrLeftOver = Nothing
+        End If
 
-
-        While (True)
+        While (Not PacketRes.PacketComplete)
             PacketRes.m_bConnected = SocketConnected
             If (Not PacketRes.m_bConnected) Then
                 RaiseEvent Status(Me, New cSimpleTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Client Disconnected In GetClientPacket (1)", True))
@@ -478,6 +488,7 @@ Public Class cSimpleTCPSession
                 End If
             End If
         End While
+        m_arrLeftOver = PacketRes.m_arrRest
         Return PacketRes
     End Function
 

@@ -71,6 +71,13 @@ Public Class FidelioTests
         objCmd.AddCommand("PT", "C", String.Empty)
         objCmd.AddCommand("G#", "1", "GuestNum")
         Assert.Equal(STX & "<PostRequest RoomNum=""101"" GuestNum=""1""/>" & ETX, objCmd.XMLSendString("PostRequest"))
+
+        ' A quote, angle bracket or ampersand from the POS stays inside its attribute.
+        objCmd.AddCommand("GN", "O""Neil <& Co>", "GuestName")
+        Dim szXML As String = objCmd.XMLSendString("PostRequest")
+        Dim objDecoded As New cFidelioCommand()
+        objDecoded.DecodeXML(szXML.Substring(1, szXML.Length - 2))
+        Assert.Equal({"101", "1", "O""Neil <& Co>"}, {objDecoded.GetString("RoomNum"), objDecoded.GetString("GuestNum"), objDecoded.GetString("GuestName")})
     End Sub
 
     <Fact>

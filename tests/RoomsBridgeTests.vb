@@ -1,3 +1,5 @@
+Imports System.Net.Sockets
+
 Public Class RoomsBridgeTests
     Private Const SOH As String = ChrW(1)
     Private Const STX As String = ChrW(2)
@@ -40,6 +42,21 @@ Public Class RoomsBridgeTests
             Dim objAnswer As cPoslinkRoomsPacket.cHeartBeatEnq = objRunner.HeartBeat()
             Assert.False(objAnswer.m_bError)
             Assert.Equal("Link Alive", objAnswer.m_szError)
+
+            ' Two packets that arrive in one read each get their answer.
+            Dim objBeat As New cPoslinkRoomsPacket.cHeartBeatEnq()
+            objBeat.m_iTimeOutSeconds = 5
+            Using objClient As New TcpClient("127.0.0.1", cFormRunner.LISTEN_PORT)
+                Dim arrPackets() As Byte = Text.Encoding.Default.GetBytes(objBeat.PosLinkSendString() & vbLf & objBeat.PosLinkSendString() & vbLf)
+                objClient.ReceiveTimeout = 10000
+                objClient.GetStream().Write(arrPackets, 0, arrPackets.Length)
+                Dim objReader As New IO.StreamReader(objClient.GetStream(), Text.Encoding.Default)
+                For i As Integer = 1 To 2
+                    objAnswer = New cPoslinkRoomsPacket.cHeartBeatEnq()
+                    objAnswer.DecodeResponseToPosLink(objReader.ReadLine())
+                    Assert.Equal("Link Alive", objAnswer.m_szError)
+                Next
+            End Using
         End Using
     End Sub
 
