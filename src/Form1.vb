@@ -70,7 +70,7 @@ Public Class Form1
         Call ShowStatus(e.Data)
     End Sub
 
-    Private Sub m_objServer_OnPacketsRecieved(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs) Handles m_objServer.OnPacketsRecieved
+    Private Sub m_objServer_OnPacketsReceived(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs) Handles m_objServer.OnPacketsReceived
         Dim objPacket As Object
         Dim szTag As String = e.Data.Split(ETX.Chars(0))(0)
 
@@ -165,7 +165,7 @@ Public Class Form1
         objCmd.InitLinkDescriptionMsg()
         Call m_objController.SendData(objCmd.SendString())
         For iSeq As Integer = 1 To 3
-            objCmd.InitLinkRecodMsg(iSeq)
+            objCmd.InitLinkRecordMsg(iSeq)
             Call m_objController.SendData(objCmd.SendString())
         Next
         objCmd.InitLinkAliveMsg()

@@ -158,7 +158,7 @@ Public Class cFidelioCommand
     ''' <summary>
     ''' Only 1 to 3 add fields. Any other value leaves an "LR" record with no fields.
     ''' </summary>
-    Public Sub InitLinkRecodMsg(ByVal iSeq As Integer)
+    Public Sub InitLinkRecordMsg(ByVal iSeq As Integer)
         m_arrCommands.Clear()
         m_szMessageType = "LR"
 

@@ -123,20 +123,20 @@ Public Class cLog
             End Try
             If send_buf IsNot Nothing Then
                 'Connectionless Winsock Client:
-                Dim SocketCleint As System.Net.Sockets.Socket
+                Dim SocketClient As System.Net.Sockets.Socket
                 Try
-                    SocketCleint = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp)
-                    SocketCleint.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.ReceiveTimeout, 2000)
-                    SocketCleint.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.SendTimeout, 2000)
+                    SocketClient = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp)
+                    SocketClient.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.ReceiveTimeout, 2000)
+                    SocketClient.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.SendTimeout, 2000)
                 Catch iCE_ex As Exception
-                    SocketCleint = Nothing
+                    SocketClient = Nothing
                 End Try
-                If SocketCleint IsNot Nothing Then
+                If SocketClient IsNot Nothing Then
                     If l_localport > 0 Then
                         'allow broadcasts
-                        SocketCleint.EnableBroadcast = True
-                        SocketCleint.SendBufferSize = 65010
-                        SocketCleint.ReceiveBufferSize = 65010
+                        SocketClient.EnableBroadcast = True
+                        SocketClient.SendBufferSize = 65010
+                        SocketClient.ReceiveBufferSize = 65010
 
                         ' Demand requisite permission for connection to host.
                         Try
@@ -154,7 +154,7 @@ Public Class cLog
                         If l_oendpoint IsNot Nothing Then
                             ' Send the datagram to the host.
                             Try
-                                l_isent = SocketCleint.SendTo(send_buf, 0, send_buf.Length, System.Net.Sockets.SocketFlags.None, l_oendpoint)
+                                l_isent = SocketClient.SendTo(send_buf, 0, send_buf.Length, System.Net.Sockets.SocketFlags.None, l_oendpoint)
                             Catch oSt_Ex As Exception
                                 ' A negative count marks a failed send, and the check below
                                 ' ignores it.
@@ -164,7 +164,7 @@ Public Class cLog
                         End If
                     End If
                     Try
-                        SocketCleint.Close()
+                        SocketClient.Close()
                     Catch oc_Ex As Exception
                     End Try
                 End If

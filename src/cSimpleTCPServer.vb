@@ -63,7 +63,7 @@ Public Class cSimpleTCPServer
 
     Public Event Status(ByVal sender As Object, ByVal e As TCPServerEventArgs)
     Public Event OnDisconnect(ByVal sender As Object, ByVal e As TCPServerEventArgs)
-    Public Event OnPacketsRecieved(ByVal sender As Object, ByVal e As TCPServerEventArgs)
+    Public Event OnPacketsReceived(ByVal sender As Object, ByVal e As TCPServerEventArgs)
 
     Private m_objListener As TcpListener
     Private m_objListenThread As Thread
@@ -128,7 +128,7 @@ Public Class cSimpleTCPServer
             End Try
             objSession.Terminator = Terminator
             AddHandler objSession.Status, AddressOf Session_Status
-            AddHandler objSession.OnPacketsRecieved, AddressOf Session_OnPacketsRecieved
+            AddHandler objSession.OnPacketsReceived, AddressOf Session_OnPacketsReceived
             AddHandler objSession.OnDisconnect, AddressOf Session_OnDisconnect
             Call objSession.Start(m_bLoopUntilDisconnect)
         End While
@@ -138,8 +138,8 @@ Public Class cSimpleTCPServer
         RaiseEvent Status(sender, e)
     End Sub
 
-    Private Sub Session_OnPacketsRecieved(ByVal sender As Object, ByVal e As TCPServerEventArgs)
-        RaiseEvent OnPacketsRecieved(sender, e)
+    Private Sub Session_OnPacketsReceived(ByVal sender As Object, ByVal e As TCPServerEventArgs)
+        RaiseEvent OnPacketsReceived(sender, e)
     End Sub
 
     Private Sub Session_OnDisconnect(ByVal sender As Object, ByVal e As TCPServerEventArgs)

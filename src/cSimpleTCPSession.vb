@@ -31,7 +31,7 @@ Public Class cSimpleTCPSession
         Private m_szCurrencyCode As String = "826"
 
         Private m_dPwcbValue As Double
-        Private m_szTemrminalID As String
+        Private m_szTerminalID As String
         Private m_eTerminalType As eTerminalType
         Private m_szPortName As String
         Private m_eGetReportType As eGetReportType
@@ -85,7 +85,7 @@ Public Class cSimpleTCPSession
             End Set
         End Property
 
-        Public Sub SetNoTerminateComplte()
+        Public Sub SetNoTerminateComplete()
             m_bPacketComplete = True
             m_szData = Encoding.Default.GetString(m_arrBytes, 0, m_arrBytes.Length)
         End Sub
@@ -126,13 +126,13 @@ Public Class cSimpleTCPSession
                 m_eGetReportType = value
             End Set
         End Property
-        Public Property TemrminalID() As String
+        Public Property TerminalID() As String
             Get
-                If (m_szTemrminalID Is Nothing) Then Return String.Empty
-                Return m_szTemrminalID
+                If (m_szTerminalID Is Nothing) Then Return String.Empty
+                Return m_szTerminalID
             End Get
             Set(ByVal value As String)
-                m_szTemrminalID = value
+                m_szTerminalID = value
             End Set
         End Property
 
@@ -233,7 +233,7 @@ Public Class cSimpleTCPSession
 
     Public Event Status(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
     Public Event OnDisconnect(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
-    Public Event OnPacketsRecieved(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+    Public Event OnPacketsReceived(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
 
     Public Property Terminator() As String
         Get
@@ -285,7 +285,7 @@ Public Class cSimpleTCPSession
             Dim PacketRes As cGetClientPacketResult
             PacketRes = GetClientPacket(60)
             If (PacketRes.PacketComplete) Then
-                RaiseEvent OnPacketsRecieved(Me, New cSimpleTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, PacketRes.DataString, False))
+                RaiseEvent OnPacketsReceived(Me, New cSimpleTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, PacketRes.DataString, False))
                 SendReply(ChrW(6), False)
                 Exit While
             Else
@@ -308,7 +308,7 @@ Public Class cSimpleTCPSession
             PacketRes = GetClientPacket(60)
             If (PacketRes.PacketComplete) Then
                 Dim e As New cSimpleTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, PacketRes.DataString, False)
-                RaiseEvent OnPacketsRecieved(Me, e)
+                RaiseEvent OnPacketsReceived(Me, e)
                 If (e.ReplyData.Length > 0) Then
                     SendReply(e.ReplyData, False)
                 End If
@@ -454,7 +454,7 @@ Public Class cSimpleTCPSession
                 If (PacketRes.Terminator.Length = 0) Then
                     If (Not (PacketRes.m_arrBytes Is Nothing)) Then
                         If (PacketRes.m_arrBytes.Length > 0) Then
-                            PacketRes.SetNoTerminateComplte()
+                            PacketRes.SetNoTerminateComplete()
                             Return PacketRes
                         Else
                             RaiseEvent Status(Me, New cSimpleTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "Failed To Get Bytes - TimeOut In GetClientPacket Total Bytes Read = " & lTotalRead, True))

@@ -41,7 +41,7 @@ Public Class FidelioTests
     <Fact>
     Public Sub SendStringFramesTheRecordWithItsBcc()
         Dim objCmd As New cFidelioCommand()
-        objCmd.InitLinkRecodMsg(3)
+        objCmd.InitLinkRecordMsg(3)
         Assert.Equal(STX & "LR|RIPA|FLRNASDATICTSOWSP#|" & ETX & ChrW(11), objCmd.SendString())
     End Sub
 

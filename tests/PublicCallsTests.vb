@@ -8,7 +8,7 @@ Public Class PublicCallsTests
         Dim szReceived As String = Nothing
         objServer.Terminator = vbLf
         objServer.LoopUntilDisconnect = False
-        AddHandler objServer.OnPacketsRecieved, Sub(sender, e) szReceived = e.Data
+        AddHandler objServer.OnPacketsReceived, Sub(sender, e) szReceived = e.Data
         Assert.True(objServer.Start(cFormRunner.LISTEN_PORT + 1))
         Try
             Using objClient As New TcpClient("127.0.0.1", cFormRunner.LISTEN_PORT + 1)
