@@ -304,9 +304,9 @@ Private Shared Function SetThreadExecutionState(ByVal esFlags As Integer) As Int
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)> _
     Public Structure RECT
-        Public left_Renamed As Integer
+        Public left As Integer
         Public top As Integer
-        Public right_Renamed As Integer
+        Public right As Integer
         Public bottom As Integer
     End Structure
 
@@ -559,16 +559,16 @@ Friend Shared Sub InitCommonControls()
         End Try
     End Sub
     ' ---------- Bytearray Resource Loader -----------
-    ' -------- This method reads a resource of any Type (given in String FortName__1) and returns it as byte-Array Output
-    ' -------- given in the String ResName__1 (which is part of the resource ResName__1).
+    ' -------- This method reads a resource of any Type (given in String ResPath) and returns it as byte-Array Output
+    ' -------- given in the String ResName (which is part of the resource ResPath).
     ' -------- Therefore you must give the assembly, where the Resource is contained by and of course
-    ' -------- The ResName__1, which containes the Resource. The option Culture can be used to load the resource only under 
+    ' -------- The ResPath, which containes the Resource. The option Culture can be used to load the resource only under 
     ' -------- given conditions or can load different resources for different Cultures.
     ' -------- Return Nothing if cant load Resource as (Hex-) Imagestream to Reader
-    Public Shared Function LoadFromResourceAsByteArray(ByVal ResPath As String, ByVal ResName__1 As String, ByVal ResAssembly As System.Reflection.Assembly, ByVal Culture As CultureInfo) As Byte()
+    Public Shared Function LoadFromResourceAsByteArray(ByVal ResPath As String, ByVal ResName As String, ByVal ResAssembly As System.Reflection.Assembly, ByVal Culture As CultureInfo) As Byte()
         ' ResPath is not checked here. A Nothing or wrong base name makes GetObject throw, and the
         ' function returns Nothing through the Catch.
-        If ResAssembly Is Nothing OrElse ResName__1 = String.Empty OrElse ResName__1 Is Nothing OrElse Culture Is Nothing Then
+        If ResAssembly Is Nothing OrElse ResName = String.Empty OrElse ResName Is Nothing OrElse Culture Is Nothing Then
             Return Nothing
         End If
         Try
@@ -576,7 +576,7 @@ Friend Shared Sub InitCommonControls()
             Dim rm As New Resources.ResourceManager(ResPath, ResAssembly)
             ' GetObject falls back through the parent cultures to the neutral resources when no
             ' entry exists for Culture itself.
-            Dim obj As System.Object = rm.GetObject(ResName__1, Culture)
+            Dim obj As System.Object = rm.GetObject(ResName, Culture)
             ' A resource stored as any other type, such as a string or an image, gives Nothing
             ' instead of a conversion.
             If Not obj Is Nothing AndAlso TypeOf obj Is Byte() Then
@@ -589,8 +589,8 @@ Friend Shared Sub InitCommonControls()
     End Function
     ' ---------- Bytearray (Embedded WAVE) Loader -----------
     ' -------- This method reads an embedded resourcefile to a byte Array
-    ' -------- given in the String fullresname__1 and contained in the assembly given in as ResAssembly
-    ' -------- You must use the fullresname__1 of the resourcefile e.g. "Namespace.folder.Resourcename
+    ' -------- given in the String FullResName and contained in the assembly given in as ResAssembly
+    ' -------- You must use the FullResName of the resourcefile e.g. "Namespace.folder.Resourcename
     ' ---------- Return Nothing if cant load Resource as (Hex-) Imagestream to Reader
     Public Shared Function LoadFromEmbeddedResourceAsByteArray(ByVal FullResName As String, ByVal ResAssembly As Assembly) As Byte()
         ' In Visual Basic a Nothing string compares equal to String.Empty, so this test also

@@ -59,11 +59,11 @@ Public Class cLog
 
     Private Shared Sub LogFileItem(ByVal szAppPath As String, ByVal dtDate As Date, ByVal szMessage As String, ByVal eLogFile As eLogType)
         Dim f As System.IO.StreamWriter = Nothing
-        Dim iRun As Integer
+        Dim iThreadID As Integer
         Dim szFileName As String = String.Empty
         Dim szLine As String = String.Empty
 
-        iRun = System.Threading.Thread.CurrentThread.ManagedThreadId
+        iThreadID = System.Threading.Thread.CurrentThread.ManagedThreadId
         ' The file name is the date as yyyyMMdd, then the log type name, then ".Log"; month 3 and
         ' day 7 give "0307", so for the IPBridge type the name ends in "0307IPBridge.Log". An
         ' unknown type leaves only the date and ".Log".
@@ -85,7 +85,7 @@ Public Class cLog
             & ":" & dtDate.Second.ToString.PadLeft(2, "0"c) & "." & dtDate.Millisecond.ToString.PadLeft(4, "0"c) & "|"
             ' The managed thread id is padded to ten digits, e.g. 12 becomes "0000000012", so
             ' lines from different threads can be told apart.
-            szLine = szLine & iRun.ToString.PadLeft(10, "0"c) & "|"
+            szLine = szLine & iThreadID.ToString.PadLeft(10, "0"c) & "|"
             szLine = szLine & szMessage
             Try
                 f.WriteLine(szLine)

@@ -248,7 +248,7 @@ Public Class cSimpleTCPSession
     Public Function Start(ByVal bLoopUntilDisconnect As Boolean) As Boolean
         m_bLoopUntilDisconnect = bLoopUntilDisconnect
         If (m_bLoopUntilDisconnect) Then
-            m_objDoWorkThread = New Thread(AddressOf DoWork2)
+            m_objDoWorkThread = New Thread(AddressOf DoWorkUntilDisconnect)
         Else
             m_objDoWorkThread = New Thread(AddressOf DoWork)
         End If
@@ -296,7 +296,7 @@ Public Class cSimpleTCPSession
     End Sub
 
 
-    Private Sub DoWork2()
+    Private Sub DoWorkUntilDisconnect()
         Dim bExit As Boolean
 
         m_lThreadID = Thread.CurrentThread.ManagedThreadId
