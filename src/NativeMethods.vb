@@ -554,7 +554,7 @@ Friend Shared Sub InitCommonControls()
         ' A False result and any exception, such as an entry point absent on the running system,
         ' are both ignored. The window then simply gets no touch registration.
         Try
-            Dim result As Boolean = RegisterTouchWindow(handle, 0)
+            Call RegisterTouchWindow(handle, 0)
         Catch ex As Exception
         End Try
     End Sub

@@ -296,7 +296,6 @@ Public Class cFidelioCommand
     Public Function GetArrayString(ByVal szCmd As String, ByVal iArrPos As Integer) As String
         Dim i As Integer
 
-        Dim arrFound As New ArrayList()
         For Each fidcmd As cFidelioCommandItem In m_arrCommands
             If fidcmd.m_szCommand.ToLower = szCmd.ToLower Then
                 If i = iArrPos Then Return fidcmd.m_szData

@@ -33,7 +33,6 @@ Public Class cPoslinkRoomsPacket
 			' Field 0 is the message tag and is not read. Field 1 goes through CBool, which
 			' throws on empty or non-Boolean text, so a reply with no error field fails here.
 			sNStrings = szData.Split(Chr(ETX))
-			Dim sResponse As String = String.Empty
 
 			For i = 0 To sNStrings.Length - 1
 				Select Case i
@@ -47,13 +46,10 @@ Public Class cPoslinkRoomsPacket
 		End Sub
 
 		Public Sub DecodeInterfaceResponse(ByVal szData As String)
-			Dim szDataBlock As String
 			Dim szMsgType As String
 			Dim szStatus As String
 
-			' The offsets below are taken from szData as received, not from szDataBlock.
-			szDataBlock = cUtilities.GetDataBlock(szData, Chr(STX), Chr(ETX))
-
+			' The offsets below are taken from szData as received.
 			szStatus = cUtilities.GetString(szData, 4, 2)
 			szMsgType = cUtilities.GetString(szData, 2, 2)
 
@@ -296,13 +292,10 @@ Public Class cPoslinkRoomsPacket
 		End Sub
 
 		Public Sub DecodeInterfaceResponse(ByVal szData As String)
-			Dim szDataBlock As String
 			Dim szMsgType As String
 			Dim szStatus As String
 			Dim szFolioId As String
 			Dim szName As String
-
-			szDataBlock = cUtilities.GetDataBlock(szData, Chr(STX), Chr(ETX))
 
 			szStatus = cUtilities.GetString(szData, 4, 2)
 			szFolioId = cUtilities.GetString(szData, 6, 1)	 ' In Interface Layer we know it is 1 digit
@@ -393,17 +386,9 @@ Public Class cPoslinkRoomsPacket
 
 		Public Function RoomsDataString() As String
 			Dim sRC As String = String.Empty
-			Dim iPvcLength As Integer
-			Dim iVcLength As Integer
-			Dim iEcrNo As Integer
-			Dim iPortNo As Integer
 			Dim szEcrName As String
 			Dim szCheckSum As String
 
-			iPvcLength = 1
-			iVcLength = m_iEcrNo
-			iEcrNo = m_iEcrNo
-			iPortNo = m_iPortNo
 			szEcrName = "ID#" & m_iEcrNo
 
 			' Expected frame: SOH 1, header 18, STX 1, type 2, retry flag 1, room 4, blank 12,
@@ -411,8 +396,8 @@ Public Class cPoslinkRoomsPacket
 			' tested below. That total holds only if every FormatString returns exactly its
 			' width and CalcCheckSum returns 4 characters.
 			sRC = Chr(SOH)
-			sRC &= cUtilities.FormatString(iPortNo, 2, False, "0")
-			sRC &= cUtilities.FormatString(iEcrNo, 4, True, "0")
+			sRC &= cUtilities.FormatString(m_iPortNo, 2, False, "0")
+			sRC &= cUtilities.FormatString(m_iEcrNo, 4, True, "0")
 			sRC &= cUtilities.FormatString(szEcrName, 12, True, " ")
 			sRC &= Chr(STX)
 			sRC &= cUtilities.FormatString("1", 2, False, "0")
@@ -507,12 +492,9 @@ Public Class cPoslinkRoomsPacket
 		End Sub
 
 		Public Sub DecodeInterfaceResponse(ByVal szData As String)
-			Dim szDataBlock As String
 			Dim szMsgType As String
 			Dim szStatus As String
 			Dim szCheckNo As String
-
-			szDataBlock = cUtilities.GetDataBlock(szData, Chr(STX), Chr(ETX))
 
 			szStatus = cUtilities.GetString(szData, 4, 2)
 			' The check number is stored only when the status is 01. On error, m_szCheckNo
@@ -660,7 +642,6 @@ Public Class cPoslinkRoomsPacket
 			If szData Is Nothing Then Exit Sub
 
 			sNStrings = szData.Split(Chr(ETX))
-			Dim sResponse As String = String.Empty
 
 			For i = 0 To sNStrings.Length - 1
 				Select Case i
@@ -695,26 +676,18 @@ Public Class cPoslinkRoomsPacket
 
 		Public Function RoomsDataString() As String
 			Dim sRC As String = String.Empty
-			Dim iPvcLength As Integer
-			Dim iVcLength As Integer
-			Dim iEcrNo As Integer
-			Dim iPortNo As Integer
 			Dim szEcrName As String
 			Dim szCheckSum As String
 
 			szEcrName = "ID#" & m_iEcrNo
-			iPvcLength = 1
-			iVcLength = m_iEcrNo
-			iEcrNo = m_iEcrNo
-			iPortNo = m_iPortNo
 
 			' Frame size: SOH, header and STX take 20 characters. The fields from type through
 			' the 3-digit filler take 48, the five 8-character amounts take 40, the 43 zeros
 			' take 43, and the flag, blank and second transaction number take 8. With ETX that
 			' makes 160, and a 4-character checksum plus EOT gives the 165 tested below.
 			sRC &= Chr(SOH)
-			sRC &= cUtilities.FormatString(iPortNo, 2, False, "0")
-			sRC &= cUtilities.FormatString(iEcrNo, 4, True, "0")
+			sRC &= cUtilities.FormatString(m_iPortNo, 2, False, "0")
+			sRC &= cUtilities.FormatString(m_iEcrNo, 4, True, "0")
 			sRC &= cUtilities.FormatString(szEcrName, 12, True, " ")
 			sRC &= Chr(STX)
 			sRC &= cUtilities.FormatString("02", 2, False, " ")

@@ -182,7 +182,6 @@ Public Class cSimpleTCPSession
                             End If
                         End If
                     Next lPosn
-                    Dim szData As String = String.Empty
                     If (lTerminatorPosn <> -1) Then
                         m_szData = Encoding.Default.GetString(m_arrBytes, 0, lTerminatorPosn)
                         ' What follows the terminator is the start of the next packet.
