@@ -83,7 +83,7 @@ Public Class cFidelioCommand
 
         szBuild &= "/>"
 
-        Return Chr(IPBridge.cFidelioCommand.ASCII.STX) & szBuild & Chr(IPBridge.cFidelioCommand.ASCII.ETX)
+        Return Chr(ASCII.STX) & szBuild & Chr(ASCII.ETX)
     End Function
 
     ''' <summary>
@@ -94,19 +94,19 @@ Public Class cFidelioCommand
     Public Function SendString() As String
         Dim szBuild As String = String.Empty
         szBuild &= m_szMessageType
-        szBuild &= Chr(IPBridge.cFidelioCommand.ASCII.FS)
+        szBuild &= Chr(ASCII.FS)
 
         For Each fidcmd As cFidelioCommandItem In m_arrCommands
             szBuild &= fidcmd.m_szCommand
             szBuild &= fidcmd.m_szData
-            szBuild &= Chr(IPBridge.cFidelioCommand.ASCII.FS)
+            szBuild &= Chr(ASCII.FS)
         Next
 
-        szBuild &= Chr(IPBridge.cFidelioCommand.ASCII.ETX)
+        szBuild &= Chr(ASCII.ETX)
 
         Dim sCheckSum As String = CalcCheckSum(szBuild)
 
-        Return Chr(IPBridge.cFidelioCommand.ASCII.STX) & szBuild & sCheckSum
+        Return Chr(ASCII.STX) & szBuild & sCheckSum
     End Function
 
     Public Enum ASCII As Byte

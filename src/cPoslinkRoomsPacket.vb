@@ -189,9 +189,9 @@ Public Class cPoslinkRoomsPacket
 
 				If szData Is Nothing Then Exit Sub
 
-				' Folio ID and name are joined by Chr(5). A name containing Chr(5), EOT or ETX
+				' Folio ID and name are joined by ENQ. A name containing ENQ, EOT or ETX
 				' would shift the fields when the message is split again.
-				sNStrings = szData.Split(Chr(5))
+				sNStrings = szData.Split(Chr(ENQ))
 
 				For i = 0 To sNStrings.Length - 1
 					Select Case i
@@ -205,7 +205,7 @@ Public Class cPoslinkRoomsPacket
 
 			Public ReadOnly Property TcpSendString() As String
 				Get
-					Return m_szFolioID & Chr(5) & m_szName
+					Return m_szFolioID & Chr(ENQ) & m_szName
 				End Get
 			End Property
 		End Class
@@ -438,7 +438,7 @@ Public Class cPoslinkRoomsPacket
 
 				If szData Is Nothing Then Exit Sub
 
-				sNStrings = szData.Split(Chr(5))
+				sNStrings = szData.Split(Chr(ENQ))
 
 				For i = 0 To sNStrings.Length - 1
 					Select Case i
@@ -452,7 +452,7 @@ Public Class cPoslinkRoomsPacket
 
 			Public ReadOnly Property TcpSendString() As String
 				Get
-					Return m_szFolioID & Chr(5) & m_szName
+					Return m_szFolioID & Chr(ENQ) & m_szName
 				End Get
 			End Property
 		End Class
