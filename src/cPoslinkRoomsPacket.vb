@@ -140,24 +140,7 @@ Public Class cPoslinkRoomsPacket
 			' number (4) and ECR name (12), so the heartbeat frame has the same layout with a
 			' blank header.
 			sRC &= Chr(SOH)
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
-			sRC &= " "
+			sRC &= Space(18)
 			sRC &= Chr(STX)
 			sRC &= "0"
 			sRC &= "9"
